@@ -116,7 +116,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub Timer2_Tick(sender As Object, e As EventArgs)
+    Private Sub Timer2_Tick(sender As Object, e As EventArgs) Handles Timer2.Tick
         ' Val reads an empty label, or one not starting with a digit, as 0, so counting restarts
         ' at 1; "59" becomes "60".
         TimeCount.Text = Val(TimeCount.Text) + 1

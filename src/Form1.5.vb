@@ -10,12 +10,13 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As IntPtr) As Boolean
+    Private Declare Function ShowWindow Lib "user32" (ByVal hWnd As IntPtr, ByVal nCmdShow As Integer) As Boolean
     ''' <summary>
     ''' Reads the saved login from registry settings, signs in on a hidden browser, copies the
     ''' purchase limit into the settings under ApName and exits the application. Any failing step
     ''' continues because of On Error Resume Next.
     ''' </summary>
-    Private Sub Button9_Click(sender As Object, e As EventArgs)
+    Private Sub Button9_Click(sender As Object, e As EventArgs) Handles Button9.Click
         On Error Resume Next
         Dim w26 As keyEvents()
         Dim Kyo As Integer
@@ -308,12 +309,13 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Button5_Click(sender As Object, e As EventArgs)
+    Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
         ' The old tab is dropped and a new browser built, so only one site tab exists at a time.
         TabControl1.Controls.Remove(TabPage1)
         TabPage1 = Nothing
         WebBrowser1 = New ExWebBrowser()
         WebBrowser1.Dock = DockStyle.Fill
+        WebBrowerCtrl = New WebBrowserController(WebBrowser1)
         ' New-window requests from the page go to WebBrowser_NewWindow2.
         AddHandler WebBrowser1.NewWindow2, New WebBrowserNewWindow2EventHandler(AddressOf WebBrowser_NewWindow2)
         TabPage1 = New TabPage
@@ -326,7 +328,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Loads only the IPAT2 login of KyoteiVote5 into the labels, without signing in.
     ''' </summary>
-    Private Sub Button10_Click(sender As Object, e As EventArgs)
+    Private Sub Button10_Click(sender As Object, e As EventArgs) Handles Button10.Click
         On Error Resume Next
 
         ApName = "KyoteiVote5"

@@ -6,9 +6,9 @@ Imports SHDocVw
 Imports ExShellWindows
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
-    Dim Kaim() As String
-    Dim Tsiki() As String
-    Dim Maisu() As Long
+    Dim Kaim(100) As String
+    Dim Tsiki(100) As String
+    Dim Maisu(100) As Long
     Dim TotalMais As Long
     Dim JHCot As Integer
     Friend WithEvents BB As System.Windows.Forms.Label
@@ -19,7 +19,7 @@ Partial Public Class Form1
     Friend WithEvents Label14 As System.Windows.Forms.Label
     Friend WithEvents Label16 As System.Windows.Forms.Label
 
-    Private Sub Button11_Click(sender As Object, e As EventArgs)
+    Private Sub Button11_Click(sender As Object, e As EventArgs) Handles Button11.Click
         On Error Resume Next
         GroupBox1.Visible = False
         For I As Integer = 1 To 100
@@ -134,7 +134,7 @@ Partial Public Class Form1
         Button2_Click(Me, System.EventArgs.Empty)
     End Sub
 
-    Private Sub Button12_Click(sender As Object, e As EventArgs)
+    Private Sub Button12_Click(sender As Object, e As EventArgs) Handles Button12.Click
         On Error Resume Next
         GroupBox1.Visible = False
 
@@ -241,7 +241,7 @@ Partial Public Class Form1
         Button4_Click(Me, System.EventArgs.Empty)
     End Sub
 
-    Private Sub Timer1_Tick(sender As Object, e As EventArgs)
+    Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         On Error Resume Next
         Label14.Text = Val(Label14.Text) + 1
         If Val(Label15.Text) = 0 Then
@@ -326,7 +326,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub Label16_TextChanged(sender As Object, e As EventArgs)
+    Private Sub Label16_TextChanged(sender As Object, e As EventArgs) Handles Label16.TextChanged
         On Error Resume Next
 
         If Val(Label16.Text) > 0 Then

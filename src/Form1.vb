@@ -304,12 +304,13 @@ Partial Public Class Form1
         TabPage1.Controls.Add(WebBrowser1)
         TabControl1.Controls.Add(TabPage1)
         TabControl1.SelectedTab = TabPage1
+        WebBrowerCtrl2 = New WebBrowserController(WebBrowser1)
         e.ppDisp = WebBrowser1.Application
         WebBrowser1.RegisterAsBrowser = True
 
     End Sub
 
-    Private Sub IE_DocumentComplete(ByVal pDisp As Object, ByRef URL As Object)
+    Private Sub IE_DocumentComplete(ByVal pDisp As Object, ByRef URL As Object) Handles IE.DocumentComplete
         ' This ends the first wait loop in Button1_Click.
         myLa = 10
     End Sub
