@@ -192,7 +192,7 @@ Public Class Site
         body.Append("<p>購入限度額<span>" & Yen(Limit) & "</span></p>")
         If session.LastDeposit IsNot Nothing Then body.Append("<p>" & session.LastDeposit & "</p>")
         body.Append("<p>")
-        For Each venue In Venues
+        For venue = 1 To 24
             body.AppendFormat("<a id=""jyo{0:00}"" href=""/venue?jyo={0:00}"">{1}</a> ", venue, VenueNames(venue - 1))
         Next
         Return Page("メニュー", body.Append("</p>").ToString())

@@ -1,7 +1,6 @@
 ' Stand-in for the page objects that Internet Explorer hands out late bound (part of the SHDocVw
 ' stand-in): the document, its elements and its forms, each read from and acted on in chromium
 ' through Selenium.WebDriver. A lookup that finds nothing gives Nothing, as IE gives null.
-Imports System.Collections.ObjectModel
 Imports OpenQA.Selenium
 
 Namespace SHDocVw
@@ -19,7 +18,7 @@ Namespace SHDocVw
 
         Friend Function FindAll(script As String, ParamArray args() As Object) As List(Of Object)
             Dim found As New List(Of Object)
-            Dim elements = TryCast(Browser.Driver.ExecuteScript(script, args), ReadOnlyCollection(Of Object))
+            Dim elements = TryCast(Browser.Driver.ExecuteScript(script, args), IEnumerable)
             If elements IsNot Nothing Then
                 For Each element As Object In elements
                     found.Add(HTMLElement.Wrap(Browser, element))

@@ -187,7 +187,7 @@ Namespace SHDocVw
             End Select
         End Sub
 
-        ''' <summary>Closes the browser; one still loading has its driver ended instead of waited for.</summary>
+        ''' <summary>Closes the browser; one still loading has its driver and chromium ended instead of waited for.</summary>
         Public Sub Quit() Implements WebBrowser.Quit
             SyncLock OpenWindows
                 If Not OpenWindows.Remove(Me) Then Return
@@ -195,6 +195,7 @@ Namespace SHDocVw
             Try
                 If Loading Then
                     Process.GetProcessById(Service.ProcessId).Kill()
+                    Process.Start("pkill", "-f " & ProfileFolder).WaitForExit()
                 Else
                     Driver.Quit()
                 End If
