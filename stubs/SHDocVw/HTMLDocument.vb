@@ -106,6 +106,12 @@ Namespace SHDocVw
             Catch ex As ElementNotInteractableException
                 Script("arguments[0].click();")
             End Try
+            Try
+                ' A navigation that the click starts may begin a moment later: give it that moment,
+                ' so that the check for a new page waits for the page to load.
+                Browser.Driver.ExecuteAsyncScript("setTimeout(arguments[arguments.length - 1], 300);")
+            Catch ex As WebDriverException
+            End Try
             Browser.PageLoaded()
         End Sub
 
