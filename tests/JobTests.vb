@@ -197,7 +197,7 @@ Public Class JobTests
         ' The IE program ends once it has quit its browser.
         Dim search As Process
         For tries = 1 To 10
-            search = Process.Start(New ProcessStartInfo("pgrep", "-f IExplore.exe") With {.UseShellExecute = False})
+            search = Process.Start(New ProcessStartInfo("pgrep", "-f IExplore.exe") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             search.WaitForExit()
             If search.ExitCode = 1 Then Exit For
             Threading.Thread.Sleep(1000)

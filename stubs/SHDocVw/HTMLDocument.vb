@@ -119,19 +119,13 @@ Namespace SHDocVw
             Script("arguments[0].focus();")
         End Sub
 
-        Public Property Value As Object
-            Get
-                Return Script("return arguments[0].value;")
-            End Get
+        Public WriteOnly Property Value As Object
             Set(value As Object)
                 Script("arguments[0].value = arguments[1];", CStr(value))
             End Set
         End Property
 
-        Public Property target As String
-            Get
-                Return CStr(Script("return arguments[0].target;"))
-            End Get
+        Public WriteOnly Property target As String
             Set(value As String)
                 Script("arguments[0].target = arguments[1];", value)
             End Set

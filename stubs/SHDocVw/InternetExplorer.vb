@@ -12,10 +12,7 @@ Imports OpenQA.Selenium.Chrome
 Namespace SHDocVw
 
     Public Enum tagREADYSTATE
-        READYSTATE_UNINITIALIZED = 0
         READYSTATE_LOADING = 1
-        READYSTATE_LOADED = 2
-        READYSTATE_INTERACTIVE = 3
         READYSTATE_COMPLETE = 4
     End Enum
 
@@ -27,9 +24,6 @@ Namespace SHDocVw
 
     Public Enum OLECMDEXECOPT
         OLECMDEXECOPT_DODEFAULT = 0
-        OLECMDEXECOPT_PROMPTUSER = 1
-        OLECMDEXECOPT_DONTPROMPTUSER = 2
-        OLECMDEXECOPT_SHOWHELP = 3
     End Enum
 
     ''' <summary>One open browser window, as ShellWindows lists it.</summary>
