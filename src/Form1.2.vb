@@ -989,12 +989,14 @@ RetryTicket:
                         TextBox5.Text = Mid(TextBox5.Text, SA2, 4)
 
                         SA2 = Val(InStr(TextBox1.Text, "購入成立金額"))
-                        ' The label 購入成立金額 is 6 characters long. The amount is the text up to 円.
+                        ' The label 購入成立金額 is 6 characters long. The amount is the text up to 円,
+                        ' its commas removed.
                         TextBox8.Text = Mid(TextBox1.Text, SA2 + 6, 20)
                         SA2 = Val(InStr(TextBox8.Text, "円"))
 
                         If SA2 > 0 Then
                             TextBox8.Text = Strings.Left(TextBox8.Text, SA2 - 1)
+                            TextBox8.Text = Replace(TextBox8.Text, ",", "")
 
                         End If
 

@@ -85,14 +85,14 @@ Public Class JobTests
 
     <Fact>
     Public Sub BetOrderBuysTheListAndSavesTheResult()
-        Run("THFile.txt", Order("False", "3連単,1-2-3,2", "２連複,1-4,3"))
-        Assert.Equal({"0001", "500", "成功", "最終", "2", "12300", ""},
+        Run("THFile.txt", Order("False", "3連単,1-2-3,2", "２連複,1-4,8"))
+        Assert.Equal({"0001", "1000", "成功", "最終", "2", "12300", ""},
                      {Saved("Votestatus", "NO"), Saved("Votestatus", "money"), Saved("Votestatus", "Situation"), Saved("Votestatus", "Pege"),
                       Saved("Votestatus", "Bet"), Saved("Votestatus", "balance"), Saved("Votestatus", "StuasSS")})
-        Assert.Equal(11800, Site.Limit)
-        Assert.True(Logged("ADD 3連単 1-2-3 2") AndAlso Logged("ADD 2連複 1-4 3"))
+        Assert.Equal(11300, Site.Limit)
+        Assert.True(Logged("ADD 3連単 1-2-3 2") AndAlso Logged("ADD 2連複 1-4 8"))
         Assert.Contains("2連複" & vbTab & "1-4", LogFile("RogFile2.txt"))
-        Assert.Contains("購入成立金額 500円", LogFile("RogFile.txt"))
+        Assert.Contains("購入成立金額 1,000円", LogFile("RogFile.txt"))
         Assert.Equal("0", GetSetting("AotoVote2", "Road5", "No"))
         Assert.False(HandoffLeft("THFile.txt"))
     End Sub
