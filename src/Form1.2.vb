@@ -54,7 +54,8 @@ Partial Public Class Form1
 
             SetForegroundWindow(IE.HWND)
         End If
-        If Trim(ComboBox1.Text) = "" Then
+        ' With no bank or no app name read from the handoff file, the run stops before the login.
+        If Trim(ComboBox1.Text) = "" Or Trim(ApName) = "" Then
             TextBox10.Text = "失敗"
             TextBox11.Text = "ログイン"
             SaveSetting(ApName, "Votestatus", "Pege", Trim(TextBox11.Text))
@@ -117,10 +118,11 @@ Partial Public Class Form1
         Do While True
             Call ieCheck2()
             myLa = 0
-            ' If the element is absent, the chained call fails and is skipped, so myLa stays 0 and
-            ' the loop retries. That is at most 5 retries of 500 ms before the login is reported
-            ' as failed.
-            If IE.Document.GetElementById("loginButton").ToString <> Nothing Then
+            ' If the element is absent, or the lookup fails and is skipped, the Else part does not
+            ' run, so myLa stays 0 and the loop retries. That is at most 5 retries of 500 ms before
+            ' the login is reported as failed.
+            If IE.Document.GetElementById("loginButton") Is Nothing Then
+            Else
                 myLa = 10
             End If
             If myLa = 0 And iCount < 5 Then
@@ -232,7 +234,8 @@ Partial Public Class Form1
         Do While True
             ' A third link on the page is taken as the sign that the post-login page has loaded.
             ' It allows up to 10 retries of 500 ms.
-            If IE.Document.Links(2).ToString <> Nothing Then
+            If IE.Document.Links(2) Is Nothing Then
+            Else
                 myLa = 10
             End If
             If myLa = 0 And iCount < 10 Then
@@ -373,7 +376,7 @@ Partial Public Class Form1
             hitFlag = 0
             ' hitFlag is set only on the line after the click. The lookup is retried up to 5
             ' times, with ieCheck2 between tries.
-            If IsDBNull(IE.Document.ALL.Item(Trim(BB.Text))) = True Then
+            If IE.Document.ALL.Item(Trim(BB.Text)) Is Nothing Then
             Else
                 IE.Document.ALL.Item(Trim(BB.Text)).Click()
                 hitFlag = 10
@@ -695,6 +698,9 @@ RetryTicket:
             End If
 
             ss = 0
+            ' Err is cleared so that a boat button or the amount box that cannot be found is seen
+            ' below.
+            Err.Clear()
             If Trim(Tsiki(xe)) = "3連単" Or Trim(Tsiki(xe)) = "3連複" Then
                 Call IE.Document.all.Item(Trim(betbutton(0))).Click()
                 Call IE.Document.all.Item(Trim(betbutton(1))).Click()
@@ -715,6 +721,23 @@ RetryTicket:
             ' Maisu is counted into rtnstr only when both the combination and the type are filled
             ' in.
             IE.Document.all.Item("amount").Value = Maisu(xe)
+            ' A failed click or amount entry ends the run before this bet is counted or added.
+            If Err.Number <> 0 Then
+                TextBox10.Text = "失敗"
+                TextBox11.Text = "舟券"
+                SaveSetting(ApName, "Votestatus", "Pege", Trim(TextBox11.Text))
+                If IE IsNot Nothing Then
+                    IE.Quit()
+                    IE = Nothing
+                End If
+                If Mypro.CloseMainWindow() = False Then
+                    Mypro.Kill()
+                End If
+                Mypro.Close()
+                Mypro.Dispose()
+                SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
+                GoTo yyyyyy
+            End If
             If Trim(Kaim(xe)) <> "" And Trim(Tsiki(xe)) <> "" Then
                 rtnstr = rtnstr + Maisu(xe)
             End If
@@ -982,10 +1005,10 @@ RetryTicket:
 
                         SA2 = Val(InStr(TextBox1.Text, "契約番号"))
                         ' The label 契約番号 is 4 characters long. The 20-character slice is then cut
-                        ' to 4 characters starting at its first "0". For example, ": 0123 ..."
-                        ' gives "0123".
+                        ' to 4 characters starting at its first digit. For example, ": 0123 ..."
+                        ' gives "0123" and ": 1234 ..." gives "1234".
                         TextBox5.Text = Mid(TextBox1.Text, SA2 + 4, 20)
-                        SA2 = Val(InStr(TextBox5.Text, "0"))
+                        SA2 = System.Text.RegularExpressions.Regex.Match(TextBox5.Text, "[0-9]").Index + 1
                         TextBox5.Text = Mid(TextBox5.Text, SA2, 4)
 
                         SA2 = Val(InStr(TextBox1.Text, "購入成立金額"))

@@ -55,7 +55,9 @@ Partial Public Class Form1
 
         Dim IET As String
         IET = IE.Document.Title
-        If Val(InStr(IET, "ページは表示できません")) > 0 Then
+        ' A page that cannot be displayed, or no app name read from the handoff file, stops the run
+        ' before the login.
+        If Val(InStr(IET, "ページは表示できません")) > 0 Or Trim(ApName) = "" Then
             TextBox10.Text = "失敗"
             TextBox11.Text = "ログイン"
             If Not (IE Is Nothing) Then
@@ -81,7 +83,8 @@ AAA0:
         End While
         Timer2.Enabled = False
 
-        If IE.Document.GetElementById("loginButton").ToString <> Nothing Then
+        If IE.Document.GetElementById("loginButton") Is Nothing Then
+        Else
             myLa = 10
             GoTo HH:
         End If
@@ -166,7 +169,8 @@ AAA1:
 
         ' The deposit screen is reached through the third link on the page, so a change in link
         ' order on the site sends this click elsewhere.
-        If IE.Document.Links(2).ToString <> Nothing Then
+        If IE.Document.Links(2) Is Nothing Then
+        Else
             myLa = 10
             GoTo HH2:
         End If
@@ -201,7 +205,7 @@ AAA0_0:
         ' Budget2 is only a found flag here (0 not yet read, 10 read), not an amount. Ieco allows
         ' three extra ieCheck2 passes before the code moves on with whatever X1(0) holds.
         Budget2 = 0
-        If IsDBNull(IE.Document.all("executeCharge")) = True Then
+        If IE.Document.all("executeCharge") Is Nothing Then
             GoTo AAA00_1:
         End If
         X1(0) = IE.Document.all("executeCharge").outerText
@@ -224,7 +228,7 @@ AAA00_1:
                 If Val(TimeCount.Text) >= 5 Then
                     Exit While
                 End If
-                If IsDBNull(IE.Document.all("executeCharge")) = True Then
+                If IE.Document.all("executeCharge") Is Nothing Then
                     GoTo AAA00_10:
                 End If
                 X1(0) = IE.Document.all("executeCharge").outerText
@@ -238,7 +242,7 @@ AAA00_10:
             Timer2.Enabled = False
             myLa = 0
             Call IE.Document.Links(2).Click()
-            If IsDBNull(IE.Document.all("executeCharge")) = True Then
+            If IE.Document.all("executeCharge") Is Nothing Then
             Else
                 X1(0) = IE.Document.all("executeCharge").outerText
             End If
@@ -250,7 +254,7 @@ AAA00_10:
                     If Val(TimeCount.Text) >= 5 Then
                         Exit While
                     End If
-                    If IsDBNull(IE.Document.all("executeCharge")) = True Then
+                    If IE.Document.all("executeCharge") Is Nothing Then
                         GoTo AAA00_1A:
                     End If
                     X1(0) = IE.Document.all("executeCharge").outerText
@@ -266,7 +270,7 @@ AAA00_1A:
         Ieco = 0
 CCC0:
         Budget2 = 0
-        If IsDBNull(IE.Document.all("executeCharge")) = True Then
+        If IE.Document.all("executeCharge") Is Nothing Then
             GoTo AAA10:
         End If
         X1(0) = IE.Document.all("executeCharge").outerText
@@ -339,7 +343,7 @@ CCC10:
             ' Two different close buttons may appear. X1(0) holds paymentClose and X1(1) holds
             ' close, and the branch below picks whichever reads 閉じる. Both lookups share one Ieco
             ' count, and a retry re-reads both.
-            If IsDBNull(IE.Document.all("btn paymentClose")) = True Then
+            If IE.Document.all("btn paymentClose") Is Nothing Then
                 GoTo AAA11005:
             End If
             X1(0) = Trim(IE.Document.all("btn paymentClose").outerText)
@@ -353,7 +357,7 @@ AAA11005:
                 GoTo CCC10:
             End If
 
-            If IsDBNull(IE.Document.all("close")) = True Then
+            If IE.Document.all("close") Is Nothing Then
                 GoTo AAA11006:
             End If
             X1(1) = Trim(IE.Document.all("close").outerText)
@@ -412,7 +416,7 @@ AAA11006:
             Ieco = 0
             Budget2 = 0
 CCC1:
-            If IsDBNull(IE.Document.all("closeCharge")) = True Then
+            If IE.Document.all("closeCharge") Is Nothing Then
                 GoTo CCC1_1:
             End If
             X1(1) = IE.Document.all("closeCharge").outerText
@@ -443,7 +447,7 @@ ZZZ089:
         Ieco = 0
 NXX0:
         Budget2 = 0
-        If IsDBNull(IE.Document.all("logout")) = True Then
+        If IE.Document.all("logout") Is Nothing Then
             GoTo NXX1:
         End If
         X1(1) = IE.Document.all("logout").outerText
@@ -469,7 +473,7 @@ NXX1:
             If Val(TimeCount.Text) >= 5 Then
                 Exit While
             End If
-            If IsDBNull(IE.Document.all("ok")) = True Then
+            If IE.Document.all("ok") Is Nothing Then
                 GoTo AAA9879879:
             End If
             X1(1) = IE.Document.all("ok").outerText
@@ -484,7 +488,7 @@ AAA9879879:
         Ieco = 0
 NXX2:
         Budget2 = 0
-        If IsDBNull(IE.Document.all("ok")) = True Then
+        If IE.Document.all("ok") Is Nothing Then
             GoTo NXX3:
         End If
         X1(1) = IE.Document.all("ok").outerText
@@ -510,9 +514,10 @@ NXX3:
             Call Nyukintext() 'CSVファイル作成
         End If
 
-        ' Situation becomes 成功 whenever the amount box parses above zero, whatever the page
-        ' showed. Otherwise TextBox4 keeps its earlier text, including on the login-failure path.
-        If Val(TextBox3.Text) > 0 Then '文字列を数値に変換して返します。
+        ' Situation becomes 成功 when the amount box parses above zero and Nyukintext read a contract
+        ' number from the result page, or, with the test flag, the deposit screen was reached and
+        ' cancelled. Otherwise TextBox4 keeps its earlier text, including on the login-failure path.
+        If Val(TextBox3.Text) > 0 And (Trim(TextBox2.Text) <> "" Or (CheckBox1.Checked = True And Val(InStr(X1(0), "入金する")) > 0)) Then '文字列を数値に変換して返します。
             TextBox4.Text = "成功"
         End If
 

@@ -71,7 +71,7 @@ Partial Public Class Form1
             s = Mid(TextBox1.Text, i1 + 5, i - i1)
             '購入限度額の前を消す
             i = Len(s)
-            s = Trim(Strings.Left(s, i1 - 1))
+            s = Trim(Strings.Left(s, i))
             i = Len(s)
             i1 = Val(InStr(s, "円"))
             ' Commas are removed next, so "12,000" becomes "12000".

@@ -32,7 +32,7 @@ Partial Public Class Form1
         Dim Parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(Application.StartupPath & "\THFile5.txt", System.Text.Encoding.GetEncoding("shift_jis"))
         Parser.TextFieldType = FileIO.FieldType.Delimited
         Parser.SetDelimiters(",")
-        While Not Parser.EndOfData
+        While Parser IsNot Nothing AndAlso Not Parser.EndOfData
             MsgArray = Parser.ReadFields()
             ComboBox1.Text = Trim(MsgArray(0))
             CheckBox1.Checked = Trim(MsgArray(1))
@@ -43,9 +43,9 @@ Partial Public Class Form1
             Console.WriteLine("行の終わり")
         End While
         Parser.Close()
-        ' With no bank name, the login is skipped and the method goes straight to closing Mypro
-        ' and exiting.
-        If Trim(ComboBox1.Text) = "" Then
+        ' With no bank name or no app name, the login is skipped and the method goes straight to
+        ' closing Mypro and exiting.
+        If Trim(ComboBox1.Text) = "" Or Trim(ApName) = "" Then
         Else
             ' Three key layouts: KyoteiBank uses section IPATBK, "VB6.0" names use Settings with a
             ' numeric suffix per bank, and all others use IPAT1 to IPAT6 by bank. A bank not
@@ -312,6 +312,8 @@ Partial Public Class Form1
     Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
         ' The old tab is dropped and a new browser built, so only one site tab exists at a time.
         TabControl1.Controls.Remove(TabPage1)
+        ' The removed page is disposed with the browser it holds.
+        If TabPage1 IsNot Nothing Then TabPage1.Dispose()
         TabPage1 = Nothing
         WebBrowser1 = New ExWebBrowser()
         WebBrowser1.Dock = DockStyle.Fill

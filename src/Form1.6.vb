@@ -34,7 +34,7 @@ Partial Public Class Form1
         Dim parser As New FileIO.TextFieldParser(Application.StartupPath & "\THFile.txt", System.Text.Encoding.GetEncoding("shift_jis"))
         parser.TextFieldType = FileIO.FieldType.Delimited
         parser.SetDelimiters(",")
-        While parser.EndOfData = False
+        While parser IsNot Nothing AndAlso parser.EndOfData = False
             Dim row As String() = parser.ReadFields()
             ComboBox1.Text = Trim(row(0))
             CheckBox1.Checked = Trim(row(1))
@@ -149,7 +149,7 @@ Partial Public Class Form1
         Dim parser As New FileIO.TextFieldParser(Application.StartupPath & "\THFile3.txt", System.Text.Encoding.GetEncoding("shift_jis"))
         parser.TextFieldType = FileIO.FieldType.Delimited
         parser.SetDelimiters(",")
-        While parser.EndOfData = False
+        While parser IsNot Nothing AndAlso parser.EndOfData = False
             Dim row As String() = parser.ReadFields()
 
             ComboBox1.Text = Trim(row(0))

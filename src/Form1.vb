@@ -53,7 +53,7 @@ Partial Public Class Form1
         ' Each row overwrites the same fields, so only the last row counts. Under On Error Resume
         ' Next, a row with fewer than four fields leaves the missing values unchanged without
         ' raising an error.
-        Do Until parser.EndOfData
+        Do Until parser Is Nothing OrElse parser.EndOfData
             row = parser.ReadFields()
             ComboBox1.Text = Trim(row(0))
             CheckBox1.Checked = Trim(row(1))
@@ -317,8 +317,10 @@ Partial Public Class Form1
 
     Public Sub ieCheck(ByVal IE As SHDocVw.InternetExplorer)
         On Error Resume Next
-        ' This has no time limit and returns only when IE reports that it is idle and complete.
+        ' This has no time limit and returns when IE reports that it is idle and complete, or when
+        ' IE can no longer be asked (an error in the test resumes into the loop).
         Do Until IE.Busy = False And IE.ReadyState = SHDocVw.tagREADYSTATE.READYSTATE_COMPLETE
+            If Err.Number <> 0 Then Exit Do
             System.Windows.Forms.Application.DoEvents()
             SleepDoEvents(1000)
         Loop

@@ -156,6 +156,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub BetOrderWhoseLoginPageLacksTheButtonStopsAtTheLogin()
+        Run("THFile.txt", Order("False", "複勝,2,1"), "http://127.0.0.1:" & Site.Port & "/favicon.ico")
+        Assert.Equal({"ログイン", "失敗S"}, {Saved("Votestatus", "Pege"), Saved("Votestatus", "StuasSS")})
+    End Sub
+
+    <Fact>
+    Public Sub BetOrderWithABoatThatHasNoButtonStopsBeforeBuying()
+        Run("THFile.txt", Order("False", "3連単,1-2-3,2", "3連単,1-2-7,1"))
+        Assert.Equal({"舟券", "失敗S"}, {Saved("Votestatus", "Pege"), Saved("Votestatus", "StuasSS")})
+        Assert.DoesNotContain(Site.Log, Function(line) line.StartsWith("VOTE"))
+    End Sub
+
+    <Fact>
     Public Sub DepositInstructionRaisesTheLimitAndSavesTheResult()
         Run("THFile3.txt", "楽天銀行,False,3000," & App & ",1")
         Assert.Equal({"0001", "3,000", "成功"}, {Saved("Payment", "NO"), Saved("Payment", "money"), Saved("Payment", "Situation")})
@@ -167,8 +180,17 @@ Public Class JobTests
     <Fact>
     Public Sub DepositInstructionWithTheTestFlagIsCancelled()
         Run("THFile3.txt", "楽天銀行,True,3000," & App & ",1")
-        Assert.Equal({"", "3000"}, {Saved("Payment", "NO"), Saved("Payment", "money")})
+        Assert.Equal({"", "3000", "成功"}, {Saved("Payment", "NO"), Saved("Payment", "money"), Saved("Payment", "Situation")})
         Assert.DoesNotContain(Site.Log, Function(line) line.StartsWith("CHARGE"))
+        Assert.Equal(12300, Site.Limit)
+    End Sub
+
+    <Fact>
+    Public Sub DepositInstructionRefusedBySiteIsNotSavedAsSuccess()
+        SaveSetting(App, "IPAT2", "PARS_NO", "0000")
+        Run("THFile3.txt", "楽天銀行,False,3000," & App & ",1")
+        Assert.True(Logged("CHARGE REFUSED"))
+        Assert.Equal({"", ""}, {Saved("Payment", "NO"), Saved("Payment", "Situation")})
         Assert.Equal(12300, Site.Limit)
     End Sub
 
@@ -187,6 +209,14 @@ Public Class JobTests
         Assert.True(Logged("LOGIN 12345678"))
         Assert.False(Logged("LOGOUT 12345678"))
         Assert.False(HandoffLeft("THFile6.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub HandoffRowsWithoutTheAppNameStopBeforeTheLogin()
+        Run("THFile.txt", "楽天銀行,False,05,12,3連単,1-2-3,2" & vbCrLf)
+        Run("THFile3.txt", "楽天銀行,False,3000" & vbCrLf)
+        Run("THFile5.txt", "楽天銀行,False" & vbCrLf)
+        Assert.DoesNotContain(Site.Log, Function(line) line.StartsWith("LOGIN"))
     End Sub
 
     <Fact>
