@@ -25,7 +25,6 @@ Partial Public Class Form1
         GroupBox1.Visible = False
         myLa = 0
         Me.Visible = False
-        Dim object1 As Object
         Dim MsgArray As String()
         ' Each row is bank name, checkbox flag, registry app name and a numeric value. Only the
         ' last row's values stay, because every row overwrites the previous ones.
@@ -56,7 +55,7 @@ Partial Public Class Form1
                 THsistem3.Text = GetSetting(ApName, "IPATBK", "PASS_WORD", "")
                 THsistem4.Text = GetSetting(ApName, "IPATBK", "PARS_NO", "")
             Else
-                If Val(InStr(ApName, "VB6.0")) > 0 Then
+                If InStr(ApName, "VB6.0") > 0 Then
                     ' The "VB6.0" marker is removed so the remaining name is the registry app name
                     ' used below and in every later SaveSetting.
                     ApName = Replace(ApName, "VB6.0", "")
@@ -127,7 +126,7 @@ Partial Public Class Form1
             End If
             myLa = 0
             IE = New SHDocVw.InternetExplorer
-            IE.Navigate2(myUrl.ToString)
+            IE.Navigate2(myUrl)
             SetForegroundWindow(IE.HWND)
             IE.Visible = False
             TimeCount.Text = 0
@@ -193,8 +192,7 @@ Partial Public Class Form1
             Dim vote As String = IE.LocationName
             ' A page title containing "エラー" counts as a failed login. The link matching RR.Text is
             ' clicked, the browser and Mypro are closed, and "失敗R" is stored under Votestatus.
-            If Val(InStr(vote, "エラー")) > 0 Then
-                object1 = IE.Document.getElementsByTagName("a")
+            If InStr(vote, "エラー") > 0 Then
                 For Each anchor As Object In IE.Document.getElementsByTagName("a")
                     If InStr(anchor.outerHTML, Trim(RR.Text)) > 0 Then
                         If anchor.href = "javascript:void(0);" Then
@@ -217,8 +215,7 @@ Partial Public Class Form1
                 ' not deleted on this path.
                 GoTo 11
             Else
-                If Val(InStr(TextBox1.Text, "一定時間")) > 0 Then
-                    object1 = IE.Document.getElementsByTagName("a")
+                If InStr(TextBox1.Text, "一定時間") > 0 Then
                     For Each anchor As Object In IE.Document.getElementsByTagName("a")
                         If InStr(anchor.outerHTML, Trim(RR.Text)) > 0 Then
                             If anchor.href = "javascript:void(0);" Then
@@ -247,16 +244,16 @@ Partial Public Class Form1
             IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_CLEARSELECTION, 0)
             SleepDoEvents(500)
             TextBox1.Text = Clipboard.GetText
-            If Val(InStr(TextBox1.Text, "購入限度額")) > 0 Then
+            If InStr(TextBox1.Text, "購入限度額") > 0 Then
                 ' Num = 10 records that the limit was found. Otherwise Num stays 0 and that is
                 ' stored as "stets".
                 Num = 10
-                Kyo = Val(InStr(TextBox1.Text, "購入限度額"))
+                Kyo = InStr(TextBox1.Text, "購入限度額")
                 ' "購入限度額" is 5 characters, so Kyo + 5 is the first character after it. The next 15
                 ' characters are cut at "円" and commas are removed, e.g. "購入限度額12,000円" gives
                 ' "12000".
                 TextBox7.Text = Mid(TextBox1.Text, Kyo + 5, 15)
-                Kyo = Val(InStr(TextBox7.Text, "円"))
+                Kyo = InStr(TextBox7.Text, "円")
                 TextBox7.Text = Strings.Left(TextBox7.Text, Kyo - 1)
                 TextBox7.Text = Replace(TextBox7.Text, ",", "")
             End If

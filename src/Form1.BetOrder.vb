@@ -10,13 +10,12 @@ Partial Public Class Form1
 
         Dim HH As String, SA As Integer
         Dim SA2 As Integer, hitFlag As Integer, xe As Integer
-        Dim betbutton(2) As String, sbs As String, slotcount As Integer
+        Dim betbutton(2) As String, sbs As String
         Dim a As String
         Dim Angos1t As String
         Dim xAngos As String
-        Dim fl As Object, link As Object
+        Dim link As Object
 
-        Dim ss As Integer
         Dim sangos As Integer
 
         ' From here every failing statement is skipped silently and execution goes on with the
@@ -34,7 +33,7 @@ Partial Public Class Form1
         IE = New SHDocVw.InternetExplorer
         SleepDoEvents(500)
 
-        IE.Navigate2(myUrl.ToString)
+        IE.Navigate2(myUrl)
         If Fm = 1 Then
             IE.Visible = False
             Call ieCheck(IE)
@@ -99,7 +98,7 @@ Partial Public Class Form1
         iCount = 0
         HH = IE.LocationName
         ' A title saying the page cannot be displayed means the first navigation failed.
-        If Val(InStr(HH, "ページは表示できません")) > 0 Then
+        If InStr(HH, "ページは表示できません") > 0 Then
             TextBox10.Text = "失敗"
             TextBox11.Text = "ログイン"
             SaveSetting(ApName, "Votestatus", "Pege", Trim(TextBox11.Text))
@@ -204,9 +203,8 @@ Partial Public Class Form1
         myLa = 0
         HH = IE.LocationName
         ' An error title after login leads to one link click and then ends the run as a failure.
-        If Val(InStr(HH, "エラー")) > 0 Then
+        If InStr(HH, "エラー") > 0 Then
 
-            fl = IE.Document.getElementsByTagName("a")
             For Each link In IE.Document.getElementsByTagName("a")
                 If InStr(link.outerHTML, Trim(RR.Text)) > 0 Then
                     If link.href = "javascript:void(0);" Then
@@ -274,14 +272,14 @@ Partial Public Class Form1
         SleepDoEvents(500)
         TextBox1.Text = Clipboard.GetText
 
-        If Val(InStr(TextBox1.Text, "購入限度額")) > 0 Then
+        If InStr(TextBox1.Text, "購入限度額") > 0 Then
 
             ' The label is 5 characters long, so the 15-character slice starts just after it. It
             ' is cut at 円 and the commas are removed. For example, "12,300円" gives 12300.
-            iCount = Val(InStr(TextBox1.Text, "購入限度額"))
+            iCount = InStr(TextBox1.Text, "購入限度額")
             If iCount > 0 Then
                 TextBox6.Text = Mid(TextBox1.Text, iCount + 5, 15)
-                iCount = Val(InStr(TextBox6.Text, "円"))
+                iCount = InStr(TextBox6.Text, "円")
                 If iCount > 0 Then
                     TextBox6.Text = Strings.Left(TextBox6.Text, iCount - 1)
                     TextBox6.Text = Replace(TextBox6.Text, ",", "")
@@ -307,9 +305,8 @@ Partial Public Class Form1
         End If
 
         ' This message on the menu page ends the run as a failure.
-        If Val(InStr(TextBox1.Text, "一定時間")) > 0 Then
+        If InStr(TextBox1.Text, "一定時間") > 0 Then
 
-            fl = IE.Document.getElementsByTagName("a")
             For Each link In IE.Document.getElementsByTagName("a")
                 If InStr(link.outerHTML, Trim(RR.Text)) > 0 Then
                     If link.href = "javascript:void(0);" Then
@@ -428,7 +425,6 @@ Partial Public Class Form1
             ' give "12R".
             RR.Text = Val(RR.Text) & "R"
             hitFlag = 0
-            fl = IE.Document.getElementsByTagName("a")
             For Each link In IE.Document.getElementsByTagName("a")
                 If InStr(link.outerHTML, Trim(RR.Text)) > 0 Then
                     If link.href = "javascript:void(0);" Then
@@ -468,7 +464,7 @@ Partial Public Class Form1
         TextBox1.Text = Clipboard.GetText
 
         ' The race page text must contain the venue name. Otherwise the run stops with status 失敗B.
-        If Val(InStr(TextBox1.Text, xAngos)) = 0 Then
+        If InStr(TextBox1.Text, xAngos) = 0 Then
 
             If IE IsNot Nothing Then
                 IE.Quit()
@@ -601,9 +597,8 @@ Partial Public Class Form1
 ' re-checked at most 3 more times, 1 s apart.
 RetryTicket:
             Do While True
-                fl = IE.Document.getElementsByTagName("a")
                 For Each link In IE.Document.getElementsByTagName("a")
-                    If InStr(link.outerHTML, Trim(Trim(FNaken.Text))) > 0 Then
+                    If InStr(link.outerHTML, Trim(FNaken.Text)) > 0 Then
                         If link.href = "javascript:void(0);" Then
                             hitFlag = 10
                             link.Click()
@@ -679,7 +674,6 @@ RetryTicket:
                 betbutton(1) = "regbtn_" & Mid(Trim(Kaim(xe)), 3, 1) & "_2"
                 SleepDoEvents(20)
                 betbutton(2) = "regbtn_" & Strings.Right(Trim(Kaim(xe)), 1) & "_3"
-                slotcount = 3
             Else
                 If Trim(Tsiki(xe)) = "2連単" Or Trim(Tsiki(xe)) = "2連複" Or Trim(Tsiki(xe)) = "拡連複" Then
 
@@ -688,16 +682,13 @@ RetryTicket:
                     ' and last characters are used.
                     betbutton(0) = "regbtn_" & Strings.Left(Trim(Kaim(xe)), 1) & "_1"
                     betbutton(1) = "regbtn_" & Strings.Right(Trim(Kaim(xe)), 1) & "_2"
-                    slotcount = 2
                 Else
                     If Trim(Tsiki(xe)) = "単勝" Or Trim(Tsiki(xe)) = "複勝" Then
                         betbutton(0) = "regbtn_" & Strings.Left(Trim(Kaim(xe)), 1) & "_1"
-                        slotcount = 1
                     End If
                 End If
             End If
 
-            ss = 0
             ' Err is cleared so that a boat button or the amount box that cannot be found is seen
             ' below.
             Err.Clear()
@@ -766,7 +757,7 @@ RetryTicket:
             ' The slice starts 20 characters after the bet list heading and runs for 500
             ' characters. If the heading is missing, InStr gives 0 and the slice starts at
             ' character 20.
-            SA = Val(InStr(TextBox1.Text, "ベットリスト"))
+            SA = InStr(TextBox1.Text, "ベットリスト")
 
             TextBox1.Text = Mid(TextBox1.Text, SA + 20, 500)
 
@@ -807,9 +798,8 @@ RetryTicket:
             Timer2.Enabled = False
             myLa = 0
             SleepDoEvents(500)
-            fl = IE.Document.getElementsByTagName("a")
             For Each link In IE.Document.getElementsByTagName("a")
-                If InStr(link.outerHTML, Trim("ログアウト")) > 0 Then
+                If InStr(link.outerHTML, "ログアウト") > 0 Then
                     ' The compare is an exact string compare. The logout link's href has no
                     ' trailing semicolon, unlike the other links matched here.
                     If link.href = "javascript:void(0)" Then
@@ -900,7 +890,7 @@ RetryTicket:
 
                 ' If the contract number or the purchased amount is not yet on the page, the text
                 ' is read once more after 2 s.
-                If Val(InStr(TextBox1.Text, "契約番号")) = 0 Or Val(InStr(TextBox1.Text, "購入成立金額")) = 0 Then
+                If InStr(TextBox1.Text, "契約番号") = 0 Or InStr(TextBox1.Text, "購入成立金額") = 0 Then
                     SleepDoEvents(2000)
 
                     IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_SELECTALL, SHDocVw.OLECMDEXECOPT.OLECMDEXECOPT_DODEFAULT)
@@ -942,9 +932,8 @@ RetryTicket:
                         End If
                     End If
 
-                    fl = IE.Document.getElementsByTagName("a")
                     For Each link In IE.Document.getElementsByTagName("a")
-                        If InStr(link.outerHTML, Trim("投票確認へ")) > 0 Then
+                        If InStr(link.outerHTML, "投票確認へ") > 0 Then
                             If link.href = "javascript:void(0);" Then
                                 hitFlag = 10
                                 link.Click()
@@ -956,9 +945,8 @@ RetryTicket:
 
 
 
-                    fl = IE.Document.getElementsByTagName("a")
                     For Each link In IE.Document.getElementsByTagName("a")
-                        If InStr(link.outerHTML, Trim("ログアウト")) > 0 Then
+                        If InStr(link.outerHTML, "ログアウト") > 0 Then
                             If link.href = "javascript:void(0)" Then
                                 hitFlag = 10
                                 link.Click()
@@ -983,10 +971,9 @@ RetryTicket:
                     myLa = 0
 
                     Call ieCheck2()
-                    fl = IE.Document.getElementsByTagName("a")
                     For Each link In IE.Document.getElementsByTagName("a")
                         ' This matches any link whose markup contains "OK" anywhere.
-                        If InStr(link.outerHTML, Trim("OK")) > 0 Then
+                        If InStr(link.outerHTML, "OK") > 0 Then
                             If link.href = "javascript:void(0);" Then
                                 hitFlag = 10
                                 link.Click()
@@ -995,15 +982,15 @@ RetryTicket:
                         End If
                     Next link
                 Else
-                    If Val(InStr(TextBox1.Text, "契約番号")) > 0 And Val(InStr(TextBox1.Text, "購入成立金額")) > 0 Then
+                    If InStr(TextBox1.Text, "契約番号") > 0 And InStr(TextBox1.Text, "購入成立金額") > 0 Then
                         ' Success is recorded when the page shows the contract as concluded or
                         ' when the bet count is above zero.
-                        If Val(InStr(TextBox1.Text, "○ 成立")) > 0 Then
+                        If InStr(TextBox1.Text, "○ 成立") > 0 Then
                             TextBox10.Text = "成功"
                         End If
                         hitFlag = 10
 
-                        SA2 = Val(InStr(TextBox1.Text, "契約番号"))
+                        SA2 = InStr(TextBox1.Text, "契約番号")
                         ' The label 契約番号 is 4 characters long. The 20-character slice is then cut
                         ' to 4 characters starting at its first digit. For example, ": 0123 ..."
                         ' gives "0123" and ": 1234 ..." gives "1234".
@@ -1011,11 +998,11 @@ RetryTicket:
                         SA2 = System.Text.RegularExpressions.Regex.Match(TextBox5.Text, "[0-9]").Index + 1
                         TextBox5.Text = Mid(TextBox5.Text, SA2, 4)
 
-                        SA2 = Val(InStr(TextBox1.Text, "購入成立金額"))
+                        SA2 = InStr(TextBox1.Text, "購入成立金額")
                         ' The label 購入成立金額 is 6 characters long. The amount is the text up to 円,
                         ' its commas removed.
                         TextBox8.Text = Mid(TextBox1.Text, SA2 + 6, 20)
-                        SA2 = Val(InStr(TextBox8.Text, "円"))
+                        SA2 = InStr(TextBox8.Text, "円")
 
                         If SA2 > 0 Then
                             TextBox8.Text = Strings.Left(TextBox8.Text, SA2 - 1)
@@ -1023,11 +1010,11 @@ RetryTicket:
 
                         End If
 
-                        SA2 = Val(InStr(TextBox1.Text, "購入成立ベット数"))
+                        SA2 = InStr(TextBox1.Text, "購入成立ベット数")
                         ' The slice starts one character past the 8-character label, then is cut
                         ' before 件. For example, "購入成立ベット数：3件" gives "3".
                         TextBox14.Text = Mid(TextBox1.Text, SA2 + 9, 20)
-                        SA2 = Val(InStr(TextBox14.Text, "件"))
+                        SA2 = InStr(TextBox14.Text, "件")
                         TextBox14.Text = Strings.Left(TextBox14.Text, SA2 - 1)
                         If Val(TextBox14.Text) > 0 Then
                             TextBox10.Text = "成功"
@@ -1043,9 +1030,8 @@ RetryTicket:
                         TextBox10.Text = "失敗BB"
                         SaveSetting(ApName, "Votestatus", "Situation", Trim(TextBox10.Text))
 
-                        fl = IE.Document.getElementsByTagName("a")
                         For Each link In IE.Document.getElementsByTagName("a")
-                            If InStr(link.outerHTML, Trim("投票確認へ")) > 0 Then
+                            If InStr(link.outerHTML, "投票確認へ") > 0 Then
                                 If link.href = "javascript:void(0);" Then
                                     hitFlag = 10
                                     link.Click()
@@ -1054,10 +1040,9 @@ RetryTicket:
                             End If
                         Next link
                         SleepDoEvents(1000)
-                        fl = IE.Document.getElementsByTagName("a")
 
                         For Each link In IE.Document.getElementsByTagName("a")
-                            If InStr(link.outerHTML, Trim("ログアウト")) > 0 Then
+                            If InStr(link.outerHTML, "ログアウト") > 0 Then
                                 If link.href = "javascript:void(0)" Then
                                     hitFlag = 10
                                     link.Click()
@@ -1082,10 +1067,9 @@ RetryTicket:
 
                         Call ieCheck2()
 
-                        fl = IE.Document.getElementsByTagName("a")
 
                         For Each link In IE.Document.getElementsByTagName("a")
-                            If InStr(link.outerHTML, Trim("OK")) > 0 Then
+                            If InStr(link.outerHTML, "OK") > 0 Then
                                 If link.href = "javascript:void(0);" Then
                                     hitFlag = 10
                                     link.Click()
@@ -1094,9 +1078,8 @@ RetryTicket:
                             End If
                         Next link
                     End If
-                    fl = IE.Document.getElementsByTagName("a")
                     For Each link In IE.Document.getElementsByTagName("a")
-                        If InStr(link.outerHTML, Trim("ログアウト")) > 0 Then
+                        If InStr(link.outerHTML, "ログアウト") > 0 Then
                             If link.href = "javascript:void(0)" Then
                                 hitFlag = 10
                                 link.Click()
@@ -1119,9 +1102,8 @@ RetryTicket:
                     myLa = 0
 
                     Call ieCheck2()
-                    fl = IE.Document.getElementsByTagName("a")
                     For Each link In IE.Document.getElementsByTagName("a")
-                        If InStr(link.outerHTML, Trim("OK")) > 0 Then
+                        If InStr(link.outerHTML, "OK") > 0 Then
                             If link.href = "javascript:void(0);" Then
                                 hitFlag = 10
                                 link.Click()

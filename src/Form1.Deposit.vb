@@ -19,7 +19,7 @@ Partial Public Class Form1
         X1(2) = ""
 
         IE = New SHDocVw.InternetExplorer
-        IE.Navigate2(myUrl.ToString)
+        IE.Navigate2(myUrl)
 
         If Fm = 1 Then '非常駐
             IE.Visible = False
@@ -57,7 +57,7 @@ Partial Public Class Form1
         IET = IE.Document.Title
         ' A page that cannot be displayed, or no app name read from the handoff file, stops the run
         ' before the login.
-        If Val(InStr(IET, "ページは表示できません")) > 0 Or Trim(ApName) = "" Then
+        If InStr(IET, "ページは表示できません") > 0 Or Trim(ApName) = "" Then
             TextBox10.Text = "失敗"
             TextBox11.Text = "ログイン"
             If Not (IE Is Nothing) Then
@@ -153,7 +153,7 @@ AAA1:
 
         ' Text containing 一定時間 ends the run with 失敗. This jumps past NYU1, so NO and money are not
         ' saved on this path.
-        If Val(InStr(TextBox1.Text, "一定時間")) > 0 Then
+        If InStr(TextBox1.Text, "一定時間") > 0 Then
             If Not (IE Is Nothing) Then
                 Call IE.Quit()
                 IE = Nothing
@@ -220,7 +220,7 @@ AAA00_1:
 
         ' When the button does not yet read 入金する, the code waits, clicks the link again and waits
         ' once more before giving up.
-        If Val(InStr(X1(0), "入金する")) = 0 Then
+        If InStr(X1(0), "入金する") = 0 Then
             TimeCount.Text = 0
             Timer2.Enabled = True '倍率6秒でメンテナンス
             While myLa <> 10
@@ -234,7 +234,7 @@ AAA00_1:
                 X1(0) = IE.Document.all("executeCharge").outerText
                 Budget2 = 10
 AAA00_10:
-                If Val(InStr(X1(0), "入金する")) > 0 Then
+                If InStr(X1(0), "入金する") > 0 Then
                     Exit While
                 End If
             End While
@@ -246,7 +246,7 @@ AAA00_10:
             Else
                 X1(0) = IE.Document.all("executeCharge").outerText
             End If
-            If Val(InStr(X1(0), "入金する")) = 0 Then
+            If InStr(X1(0), "入金する") = 0 Then
                 TimeCount.Text = 0
                 Timer2.Enabled = True '倍率6秒でメンテナンス
                 While myLa <> 10
@@ -259,7 +259,7 @@ AAA00_10:
                     End If
                     X1(0) = IE.Document.all("executeCharge").outerText
 AAA00_1A:
-                    If Val(InStr(X1(0), "入金する")) > 0 Then
+                    If InStr(X1(0), "入金する") > 0 Then
                         Exit While
                     End If
                 End While
@@ -286,7 +286,7 @@ AAA10:
 
         ' The amount and betting password are entered only when executeCharge reads 入金する.
         ' Otherwise both are left blank and neither charge button is clicked.
-        If Val(InStr(X1(0), "入金する")) > 0 Then
+        If InStr(X1(0), "入金する") > 0 Then
         Else
             GoTo AAA99_5:
         End If
@@ -295,7 +295,7 @@ AAA10:
         IE.Document.all("chargeInstructAmt").Value = Val(TextBox3.Text)
 
 AAA99_5:
-        If Val(InStr(X1(0), "入金する")) > 0 Then
+        If InStr(X1(0), "入金する") > 0 Then
         Else
             GoTo AAA99_6:
         End If
@@ -305,13 +305,13 @@ AAA99_6:
         Call SleepDoEvents(1000)
 
 
-        If CheckBox1.Checked = False And Val(InStr(X1(0), "入金する")) > 0 Then
+        If CheckBox1.Checked = False And InStr(X1(0), "入金する") > 0 Then
             Call IE.Document.all("executeCharge").Click() '最終的に入金する
         End If
 
         ' When checked, the deposit is cancelled instead. The run jumps straight to logout,
         ' skipping the result capture and Nyukintext.
-        If CheckBox1.Checked = True And Val(InStr(X1(0), "入金する")) > 0 Then
+        If CheckBox1.Checked = True And InStr(X1(0), "入金する") > 0 Then
             Call IE.Document.all("closeCharge").Click() '実行時間経過
             GoTo NXX0:
         End If
@@ -329,7 +329,7 @@ AAA99_6:
 
         If CheckBox1.Checked = False Then
             X1(0) = IE.Document.all("ok").outerText
-            If Val(InStr(X1(0), "OK")) > 0 Then
+            If InStr(X1(0), "OK") > 0 Then
                 Call IE.Document.all("ok").Click() '確認ボタン
             End If
         End If
@@ -374,7 +374,7 @@ AAA11006:
             GoTo ZZZ089:
         End If
 
-        If Val(InStr(X1(0), "閉じる")) > 0 Then
+        If InStr(X1(0), "閉じる") > 0 Then
             Call SleepDoEvents(3000) '入金ボタンを押して３秒間クリップボードを確認
 
             Call IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_SELECTALL, SHDocVw.OLECMDEXECOPT.OLECMDEXECOPT_DODEFAULT)
@@ -394,7 +394,7 @@ AAA11006:
             Timer2.Enabled = False
             myLa = 0
 
-        ElseIf Val(InStr(X1(1), "閉じる")) > 0 Then
+        ElseIf InStr(X1(1), "閉じる") > 0 Then
             Call SleepDoEvents(3000) '入金ボタンを押して３秒間クリップボードを確認
 
             Call IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_SELECTALL, SHDocVw.OLECMDEXECOPT.OLECMDEXECOPT_DODEFAULT)
@@ -429,7 +429,7 @@ CCC1_1:
                 GoTo CCC1:
             End If
 
-            If Val(InStr(X1(1), "キャンセル")) > 0 Then
+            If InStr(X1(1), "キャンセル") > 0 Then
                 Call IE.Document.all("closeCharge").Click() 'キャンセル
             End If
 
@@ -460,7 +460,7 @@ NXX1:
             GoTo NXX0:
         End If
 
-        If Val(InStr(X1(1), "ログアウト")) > 0 Then
+        If InStr(X1(1), "ログアウト") > 0 Then
             Call IE.Document.all("logout").Click() 'ログアウト
         End If
 
@@ -478,7 +478,7 @@ NXX1:
             End If
             X1(1) = IE.Document.all("ok").outerText
 AAA9879879:
-            If Val(InStr(X1(1), "OK")) > 0 Then
+            If InStr(X1(1), "OK") > 0 Then
                 Exit While
             End If
         End While
@@ -501,7 +501,7 @@ NXX3:
             GoTo NXX2:
         End If
 
-        If Val(InStr(X1(1), "OK")) > 0 Then
+        If InStr(X1(1), "OK") > 0 Then
             Call IE.Document.all("ok").Click() '確認ボタン
         End If
 
@@ -517,7 +517,7 @@ NXX3:
         ' Situation becomes 成功 when the amount box parses above zero and Nyukintext read a contract
         ' number from the result page, or, with the test flag, the deposit screen was reached and
         ' cancelled. Otherwise TextBox4 keeps its earlier text, including on the login-failure path.
-        If Val(TextBox3.Text) > 0 And (Trim(TextBox2.Text) <> "" Or (CheckBox1.Checked = True And Val(InStr(X1(0), "入金する")) > 0)) Then '文字列を数値に変換して返します。
+        If Val(TextBox3.Text) > 0 And (Trim(TextBox2.Text) <> "" Or (CheckBox1.Checked = True And InStr(X1(0), "入金する") > 0)) Then '文字列を数値に変換して返します。
             TextBox4.Text = "成功"
         End If
 

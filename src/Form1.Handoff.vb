@@ -58,7 +58,7 @@ Partial Public Class Form1
             THsistem3.Text = GetSetting(ApName, "IPATBK", "PASS_WORD", "")
             THsistem4.Text = GetSetting(ApName, "IPATBK", "PARS_NO", "")
         Else
-            If Val(InStr(ApName, "VB6.0")) > 0 Then
+            If InStr(ApName, "VB6.0") > 0 Then
                 ApName = Replace(ApName, "VB6.0", "")
                 If Trim(ComboBox1.Text) = "ジャパンネット銀行" Then
                     THsistem1.Text = GetSetting(ApName, "Settings", "Kanyu", "")
@@ -168,7 +168,7 @@ Partial Public Class Form1
             THsistem3.Text = GetSetting(ApName, "IPATBK", "PASS_WORD", "")
             THsistem4.Text = GetSetting(ApName, "IPATBK", "PARS_NO", "")
         Else
-            If Val(InStr(ApName, "VB6.0")) > 0 Then
+            If InStr(ApName, "VB6.0") > 0 Then
                 ApName = Replace(ApName, "VB6.0", "")
                 If Trim(ComboBox1.Text) = "ジャパンネット銀行" Then
                     THsistem1.Text = GetSetting(ApName, "Settings", "Kanyu", "")

@@ -31,25 +31,25 @@ Partial Public Class Form1
         Dim i, i1 As Integer
         Dim s As String = ""
         i = Len(TextBox1.Text)
-        If Val(InStr(TextBox1.Text, "入金指示結果")) > 0 Then
+        If InStr(TextBox1.Text, "入金指示結果") > 0 Then
             '入金指示結果
-            i1 = Val(InStr(TextBox1.Text, "入金指示結果"))
+            i1 = InStr(TextBox1.Text, "入金指示結果")
             s = Mid(TextBox1.Text, i1, i - i1)
             '契約番号から前を削除
             i = Len(s)
-            i1 = Val(InStr(s, "契約番号"))
+            i1 = InStr(s, "契約番号")
             ' The offset skips the four-character label 契約番号 plus one character after it.
             s = Mid(s, i1 + 5, i - i1)
             '契約番号
             i = Len(s)
-            i1 = Val(InStr(s, "入金指示金額"))
+            i1 = InStr(s, "入金指示金額")
             ' Contract number is the text between the 契約番号 label and 入金指示金額. This routine has no
             ' error handler, so if that label is missing, Left gets a length of -1 and fails.
             TextBox2.Text = Trim(Strings.Left(s, i1 - 1))
             '円を削除
             s = Mid(s, i1 + 6, i - i1)
             i = Len(s)
-            i1 = Val(InStr(s, "円"))
+            i1 = InStr(s, "円")
             ' Amount is the text before the first 円, so " 12,000円" gives "12,000"; commas are kept
             ' here.
             TextBox3.Text = Trim(Strings.Left(s, i1 - 1))
@@ -66,14 +66,14 @@ Partial Public Class Form1
         i = Len(TextBox1.Text)
         ' Under On Error Resume Next, a failing step is skipped and later steps still run, so a
         ' box may keep its old value.
-        If Val(InStr(TextBox1.Text, "購入限度額")) > 0 Then
-            i1 = Val(InStr(TextBox1.Text, "購入限度額"))   '購入限度額
+        If InStr(TextBox1.Text, "購入限度額") > 0 Then
+            i1 = InStr(TextBox1.Text, "購入限度額")   '購入限度額
             s = Mid(TextBox1.Text, i1 + 5, i - i1)
             '購入限度額の前を消す
             i = Len(s)
             s = Trim(Strings.Left(s, i))
             i = Len(s)
-            i1 = Val(InStr(s, "円"))
+            i1 = InStr(s, "円")
             ' Commas are removed next, so "12,000" becomes "12000".
             TextBox7.Text = Trim(Strings.Left(s, i1 - 1))
             '円を削除
@@ -81,7 +81,7 @@ Partial Public Class Form1
             ',を消す
             '購入金額の後、
             i = Len(s)
-            i1 = Val(InStr(s, "購入可能ベット数"))    '購入可能ベット数
+            i1 = InStr(s, "購入可能ベット数")    '購入可能ベット数
             ' The offset i1 + 8 skips exactly the eight-character label 購入可能ベット数.
             s = Mid(s, i1 + 8, i - i1)
             '購入可能ベット数の後を消す
@@ -98,16 +98,16 @@ Partial Public Class Form1
         Dim i, i1 As Integer
         Dim s As String = ""
         i = Len(TextBox9.Text)
-        If Val(InStr(TextBox9.Text, "契約番号一覧")) > 0 Then
+        If InStr(TextBox9.Text, "契約番号一覧") > 0 Then
 
-            i1 = Val(InStr(TextBox9.Text, "契約番号一覧"))
+            i1 = InStr(TextBox9.Text, "契約番号一覧")
             s = Mid(TextBox9.Text, i1 + 5, i - i1)
             '契約番号の一覧取得
             '契約番号の後、
-            i1 = Val(InStr(s, "契約番号"))    '契約番号
+            i1 = InStr(s, "契約番号")    '契約番号
             s = Mid(s, i1 + 5, i - i1)
             ''契約番号の後、
-            i1 = Val(InStr(s, "前の契約番号"))
+            i1 = InStr(s, "前の契約番号")
             ' If 前の契約番号 is absent, i1 is 0 and Left fails; the error is skipped, so TextBox5 keeps
             ' its old text.
             TextBox5.Text = Strings.Left(s, i1 - 1) '契約番号から前の番号をTextBox5に入れる

@@ -129,7 +129,7 @@ Partial Public Class Form1
 
         myLa = 0
         IE = New SHDocVw.InternetExplorer
-        IE.Navigate2(myUrl.ToString)
+        IE.Navigate2(myUrl)
         ' A Label17 value of 10 opens the window maximized (SW_MAXIMIZE). Any other value just
         ' shows it (SW_SHOW).
         If Val(Label17.Text) = 10 Then
