@@ -18,7 +18,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub Button9_Click(sender As Object, e As EventArgs) Handles Button9.Click
         On Error Resume Next
-        Dim w26 As keyEvents()
+        Dim keyEventArray As keyEvents()
         Dim Kyo As Integer
         Dim Num As Integer
         ApName = ""
@@ -167,13 +167,13 @@ Partial Public Class Form1
                 End If
             End With
             ' Two events with key code 13 (Enter), one with kFrg 0 and one with kFrg 1.
-            ReDim Preserve w26(1)
-            w26(0).kCode = 13
-            w26(0).kFrg = 0
-            w26(1).kCode = 13
-            w26(1).kFrg = 1
+            ReDim Preserve keyEventArray(1)
+            keyEventArray(0).kCode = 13
+            keyEventArray(0).kFrg = 0
+            keyEventArray(1).kCode = 13
+            keyEventArray(1).kFrg = 1
             If SKB = 10 Then
-                SedKeyInput(w26)
+                SendKeyInput(keyEventArray)
             End If
             SleepDoEvents(500)
             sbURLcheck()
@@ -213,7 +213,7 @@ Partial Public Class Form1
                 SaveSetting(ApName, "Votestatus", "StuasSS", "失敗R")
                 ' Jumps past the final Mypro cleanup because it already ran here. THFile5.txt is
                 ' not deleted on this path.
-                GoTo 11
+                GoTo ExitRun
             Else
                 If InStr(TextBox1.Text, "一定時間") > 0 Then
                     For Each anchor As Object In IE.Document.getElementsByTagName("a")
@@ -234,7 +234,7 @@ Partial Public Class Form1
                     Mypro.Close()
                     Mypro.Dispose()
                     SaveSetting(ApName, "Votestatus", "StuasSS", "失敗R")
-                    GoTo 11
+                    GoTo ExitRun
                 End If
             End If
             ' The page text is read through the clipboard, so the user's clipboard contents are
@@ -281,13 +281,13 @@ Partial Public Class Form1
         End If
         Mypro.Close()
         Mypro.Dispose()
-11:
+ExitRun:
         Application.Exit()
     End Sub
     ''' <summary>
     ''' Answers Yes to every page dialog so the automated sign-in is not stopped by a message box.
     ''' </summary>
-    Private Sub WebBrowerCtrl_ShowMessage(sender As Object, e As WebBrowserController.ShowMessageEventArgs) Handles WebBrowerCtrl.ShowMessage
+    Private Sub WebBrowserCtrl_ShowMessage(sender As Object, e As WebBrowserController.ShowMessageEventArgs) Handles WebBrowserCtrl.ShowMessage
         'メッセージを表示しない
         e.Result = MessageBoxResult.Yes
         'デフォルトの処理をキャンセル
@@ -297,7 +297,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub WebBrowerCtrl2_ShowMessage(sender As Object, e As WebBrowserController.ShowMessageEventArgs) Handles WebBrowerCtrl2.ShowMessage
+    Private Sub WebBrowserCtrl2_ShowMessage(sender As Object, e As WebBrowserController.ShowMessageEventArgs) Handles WebBrowserCtrl2.ShowMessage
         'メッセージを表示しない
         e.Result = MessageBoxResult.Yes
         'デフォルトの処理をキャンセル
@@ -314,7 +314,7 @@ Partial Public Class Form1
         TabPage1 = Nothing
         WebBrowser1 = New ExWebBrowser()
         WebBrowser1.Dock = DockStyle.Fill
-        WebBrowerCtrl = New WebBrowserController(WebBrowser1)
+        WebBrowserCtrl = New WebBrowserController(WebBrowser1)
         ' New-window requests from the page go to WebBrowser_NewWindow2.
         AddHandler WebBrowser1.NewWindow2, New WebBrowserNewWindow2EventHandler(AddressOf WebBrowser_NewWindow2)
         TabPage1 = New TabPage

@@ -5,15 +5,15 @@ Partial Public Class Form1
 
     Private Sub Button2_Click(sender As System.Object, e As System.EventArgs) Handles Button2.Click
         On Error GoTo 0
-        Dim iCount As Integer, rtnstr As Long
+        Dim iCount As Integer, totalUnits As Long
         Dim keyEventArray() As keyEvents
 
         Dim HH As String, SA As Integer
         Dim SA2 As Integer, hitFlag As Integer, xe As Integer
         Dim betbutton(2) As String, sbs As String
-        Dim a As String
+        Dim previousType As String
         Dim Angos1t As String
-        Dim xAngos As String
+        Dim venueName As String
         Dim link As Object
 
         Dim sangos As Integer
@@ -71,7 +71,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
         TextBox4.Text = ""
         TextBox5.Text = ""
@@ -112,7 +112,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
         Do While True
             Call ieCheck2()
@@ -146,7 +146,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
 
         SleepDoEvents(500)
@@ -179,7 +179,7 @@ Partial Public Class Form1
         keyEventArray(1).kCode = 13
         keyEventArray(1).kFrg = 1
         If SKB = 10 Then
-            Call SedKeyInput(keyEventArray)
+            Call SendKeyInput(keyEventArray)
         End If
 
         SleepDoEvents(500)
@@ -225,7 +225,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
 
 
@@ -257,7 +257,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
 
         myLa = 0
@@ -301,7 +301,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
 
         ' This message on the menu page ends the run as a failure.
@@ -327,39 +327,39 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
         iCount = 0
 
 
         Do While True
-            xAngos = ""
+            venueName = ""
             ' Venue codes 1 to 24 map to venue names. The name is used below to check that the
             ' race page belongs to the chosen venue.
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 1 Then xAngos = "桐生"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 2 Then xAngos = "戸田"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 3 Then xAngos = "江戸川"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 4 Then xAngos = "平和島"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 5 Then xAngos = "多摩川"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 6 Then xAngos = "浜名湖"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 7 Then xAngos = "蒲郡"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 8 Then xAngos = "常滑"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 9 Then xAngos = "津"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 10 Then xAngos = "三国"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 11 Then xAngos = "びわこ"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 12 Then xAngos = "住之江"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 13 Then xAngos = "尼崎"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 14 Then xAngos = "鳴門"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 15 Then xAngos = "丸亀"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 16 Then xAngos = "児島"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 17 Then xAngos = "宮島"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 18 Then xAngos = "徳山"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 19 Then xAngos = "下関"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 20 Then xAngos = "若松"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 21 Then xAngos = "芦屋"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 22 Then xAngos = "福岡"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 23 Then xAngos = "唐津"
-            If Val(Strings.Left(Trim(BB.Text), 2)) = 24 Then xAngos = "大村"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 1 Then venueName = "桐生"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 2 Then venueName = "戸田"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 3 Then venueName = "江戸川"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 4 Then venueName = "平和島"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 5 Then venueName = "多摩川"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 6 Then venueName = "浜名湖"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 7 Then venueName = "蒲郡"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 8 Then venueName = "常滑"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 9 Then venueName = "津"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 10 Then venueName = "三国"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 11 Then venueName = "びわこ"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 12 Then venueName = "住之江"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 13 Then venueName = "尼崎"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 14 Then venueName = "鳴門"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 15 Then venueName = "丸亀"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 16 Then venueName = "児島"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 17 Then venueName = "宮島"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 18 Then venueName = "徳山"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 19 Then venueName = "下関"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 20 Then venueName = "若松"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 21 Then venueName = "芦屋"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 22 Then venueName = "福岡"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 23 Then venueName = "唐津"
+            If Val(Strings.Left(Trim(BB.Text), 2)) = 24 Then venueName = "大村"
 
             ' BB.Text is overwritten with the element id here. The venue number must be read from
             ' it before this line. For example, "05" becomes " jyo05", and Trim turns that into
@@ -400,7 +400,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
         Call ieCheck(IE)
 
@@ -454,7 +454,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
 
         IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_SELECTALL, SHDocVw.OLECMDEXECOPT.OLECMDEXECOPT_DODEFAULT)
@@ -464,7 +464,7 @@ Partial Public Class Form1
         TextBox1.Text = Clipboard.GetText
 
         ' The race page text must contain the venue name. Otherwise the run stops with status 失敗B.
-        If InStr(TextBox1.Text, xAngos) = 0 Then
+        If InStr(TextBox1.Text, venueName) = 0 Then
 
             If IE IsNot Nothing Then
                 IE.Quit()
@@ -476,7 +476,7 @@ Partial Public Class Form1
             Mypro.Close()
             Mypro.Dispose()
             SaveSetting(ApName, "Votestatus", "StuasSS", "失敗B")
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
 
         TextBox11.Text = "レース"
@@ -528,11 +528,11 @@ Partial Public Class Form1
 
             IE.Document.ALL.Item("ok").Click()
 
-            GoTo yyyyyy
+            GoTo ExitRun
         End If
 
-        a = ""
-        rtnstr = 0
+        previousType = ""
+        totalUnits = 0
 
         For xe = 1 To JHCot
             Application.DoEvents()
@@ -582,12 +582,12 @@ Partial Public Class Form1
                 Angos1t = "betkati betf last current "
             End If
             ' A short pause is added only when the bet type differs from the previous bet.
-            If Trim(a) <> Trim(Tsiki(xe)) Then
+            If Trim(previousType) <> Trim(Tsiki(xe)) Then
 
                 SleepDoEvents(300)
             End If
 
-            a = Trim(Tsiki(xe))
+            previousType = Trim(Tsiki(xe))
 
 
             sangos = 0
@@ -631,7 +631,7 @@ RetryTicket:
                 Mypro.Close()
                 Mypro.Dispose()
                 SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-                GoTo yyyyyy
+                GoTo ExitRun
             End If
 
             ' Only the first element with the tab's class is checked. If no such element exists,
@@ -660,7 +660,7 @@ RetryTicket:
                     Mypro.Dispose()
                     SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
 
-                    GoTo yyyyyy
+                    GoTo ExitRun
                 End If
                 Exit For
             Next MyAngos
@@ -709,7 +709,7 @@ RetryTicket:
                 End If
             End If
 
-            ' Maisu is counted into rtnstr only when both the combination and the type are filled
+            ' Maisu is counted into totalUnits only when both the combination and the type are filled
             ' in.
             IE.Document.all.Item("amount").Value = Maisu(xe)
             ' A failed click or amount entry ends the run before this bet is counted or added.
@@ -727,10 +727,10 @@ RetryTicket:
                 Mypro.Close()
                 Mypro.Dispose()
                 SaveSetting(ApName, "Votestatus", "StuasSS", "失敗S")
-                GoTo yyyyyy
+                GoTo ExitRun
             End If
             If Trim(Kaim(xe)) <> "" And Trim(Tsiki(xe)) <> "" Then
-                rtnstr = rtnstr + Maisu(xe)
+                totalUnits = totalUnits + Maisu(xe)
             End If
 
             SleepDoEvents(100)
@@ -740,8 +740,8 @@ RetryTicket:
 
         ' A positive TotalMais overrides the summed units whenever the two differ. The amount sent
         ' at submission is then TotalMais, not the per-bet sum.
-        If TotalMais > 0 And rtnstr > 0 And rtnstr <> TotalMais Then
-            rtnstr = TotalMais
+        If TotalMais > 0 And totalUnits > 0 And totalUnits <> TotalMais Then
+            totalUnits = TotalMais
         End If
         ' When CheckBox1 is checked, the bet list is submitted for confirmation and the run then
         ' logs out without buying. When it is unchecked, the bet list is logged and the purchase
@@ -777,7 +777,7 @@ RetryTicket:
         End If
         If CheckBox1.Checked = True Then
             TextBox11.Text = "入力完了"
-            TextBox8.Text = rtnstr
+            TextBox8.Text = totalUnits
             TextBox10.Text = "成功テスト"
             SaveSetting(ApName, "Votestatus", "Pege", Trim(TextBox11.Text))
 
@@ -851,9 +851,9 @@ RetryTicket:
             Timer2.Enabled = False
             myLa = 0
             SleepDoEvents(1000)
-            ' Maisu and rtnstr count units of 100 yen, and the site wants yen. For example, 3
-            ' units plus 2 units gives rtnstr 5, which is sent as 500.
-            IE.Document.All.Item("betAmount").value = rtnstr * 100
+            ' Maisu and totalUnits count units of 100 yen, and the site wants yen. For example, 3
+            ' units plus 2 units gives totalUnits 5, which is sent as 500.
+            IE.Document.All.Item("betAmount").value = totalUnits * 100
             IE.Document.All.Item("betPassword").value = Trim(THsistem4.Text)
             SleepDoEvents(1000)
             IE.Document.All.Item("submitBet").Click()
@@ -1125,7 +1125,7 @@ RetryTicket:
 
         End If
 
-        ' Early exits jump to yyyyyy past this point. THFile.txt is kept and the final status
+        ' Early exits jump to ExitRun past this point. THFile.txt is kept and the final status
         ' block is not written. StuasSS is cleared only on a run that reaches here.
         If File.Exists(Application.StartupPath & "\" & "THFile.txt") = True Then
             File.Delete(Application.StartupPath & "\" & "THFile.txt")
@@ -1154,7 +1154,7 @@ RetryTicket:
         Mypro.Close()
         Mypro.Dispose()
         SleepDoEvents(2000)
-yyyyyy:
+ExitRun:
 
         ' Every path ends the application, so each click runs one order and exits.
         Application.Exit()

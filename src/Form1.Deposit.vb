@@ -118,7 +118,7 @@ HH:
         Mykey(1).kFrg = 1
 
         If SKB = 10 Then
-            SedKeyInput(Mykey)
+            SendKeyInput(Mykey)
         End If
         SleepDoEvents(500)
 

@@ -246,7 +246,7 @@ Partial Public Class Form1
     Friend WithEvents Button11 As System.Windows.Forms.Button
     Friend WithEvents Button12 As System.Windows.Forms.Button
     Friend WithEvents Timer1 As System.Windows.Forms.Timer
-    Friend WithEvents WebBrowerCtrl As WebBrowserController
-    Friend WithEvents WebBrowerCtrl2 As WebBrowserController
+    Friend WithEvents WebBrowserCtrl As WebBrowserController
+    Friend WithEvents WebBrowserCtrl2 As WebBrowserController
 
 End Class

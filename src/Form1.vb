@@ -185,7 +185,7 @@ Partial Public Class Form1
         KEY(1).kCode = 13
         KEY(1).kFrg = 1
         If SKB = 10 Then
-            SedKeyInput(KEY)
+            SendKeyInput(KEY)
         End If
 
         SleepDoEvents(500)
@@ -304,7 +304,7 @@ Partial Public Class Form1
         TabPage1.Controls.Add(WebBrowser1)
         TabControl1.Controls.Add(TabPage1)
         TabControl1.SelectedTab = TabPage1
-        WebBrowerCtrl2 = New WebBrowserController(WebBrowser1)
+        WebBrowserCtrl2 = New WebBrowserController(WebBrowser1)
         e.ppDisp = WebBrowser1.Application
         WebBrowser1.RegisterAsBrowser = True
 

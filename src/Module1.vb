@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 
 Module Module1
 
-    ''' <summary>One key event for SedKeyInput: kCode is the virtual key code, kFrg 0 presses it and 1 releases it.</summary>
+    ''' <summary>One key event for SendKeyInput: kCode is the virtual key code, kFrg 0 presses it and 1 releases it.</summary>
     Public Structure keyEvents
         Public kCode As Integer
         Public kFrg As Integer
@@ -13,7 +13,7 @@ Module Module1
     Private Declare Sub keybd_event Lib "user32" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Integer, ByVal dwExtraInfo As Integer)
 
     ''' <summary>Sends the key events, in order, to the window that has the focus.</summary>
-    Public Sub SedKeyInput(ByVal keys() As keyEvents)
+    Public Sub SendKeyInput(ByVal keys() As keyEvents)
         For Each key As keyEvents In keys
             keybd_event(CByte(key.kCode), 0, If(key.kFrg = 1, KEYEVENTF_KEYUP, 0), 0)
         Next
