@@ -239,9 +239,9 @@ Partial Public Class Form1
             End If
             ' The page text is read through the clipboard, so the user's clipboard contents are
             ' replaced.
-            IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_SELECTALL, 0)
-            IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_COPY, 0)
-            IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_CLEARSELECTION, 0)
+            IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_SELECTALL, SHDocVw.OLECMDEXECOPT.OLECMDEXECOPT_DODEFAULT)
+            IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_COPY, SHDocVw.OLECMDEXECOPT.OLECMDEXECOPT_DODEFAULT)
+            IE.ExecWB(SHDocVw.OLECMDID.OLECMDID_CLEARSELECTION, SHDocVw.OLECMDEXECOPT.OLECMDEXECOPT_DODEFAULT)
             SleepDoEvents(500)
             TextBox1.Text = Clipboard.GetText
             If InStr(TextBox1.Text, "購入限度額") > 0 Then

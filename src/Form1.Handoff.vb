@@ -3,7 +3,6 @@ Imports System.Text
 
 Imports System.Runtime.InteropServices
 Imports SHDocVw
-Imports ExShellWindows
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
     Dim Kaim(100) As String

@@ -26,8 +26,8 @@ Public Class JobTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Site.Stop()
-        ' A run may leave its browser open (J4), or the IE program running (a closed race), or end
-        ' a browser that is still loading (J6).
+        ' A run may leave its browser open (a login for manual use), or the IE program running (a
+        ' closed race), or end a browser that is still loading (the watchdog's exit).
         Process.Start("pkill", "-f IExplore.exe").WaitForExit()
         Process.Start("pkill", "-f shdocvw-").WaitForExit()
         Process.Start("pkill", "chromedriver").WaitForExit()
